@@ -1,3 +1,4 @@
+Namespace SpaceCalc
 Partial Class frmDiskSize
     Inherits System.Windows.Forms.Form
 
@@ -367,3 +368,4 @@ Partial Class frmDiskSize
 
     End Sub
 End Class
+End Namespace

@@ -1,5 +1,6 @@
 Imports System.IO
-Imports VMPCL
+Imports WMPCL
+Namespace SpaceCalc
 Partial Public Class frmDiskSize
     Private Enum RefreshTargets
         Drive = 1
@@ -62,20 +63,20 @@ Partial Public Class frmDiskSize
 
     Private Sub InitVars()
         ' End stops the process at once; these checks run before any state or folder is created.
-        If Not VMPCL.DetectWindowsVersion.WindowsVersionOK() Then
+        If Not WMPCL.DetectWindowsVersion.WindowsVersionOK() Then
             End
         End If
 
         ' Text must be set before the instance check, whose message uses it.
         Me.Text = My.Application.Info.ProductName & " " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor
 
-        If VMPCL.InstanceRunning.prevInstance() Then
+        If WMPCL.InstanceRunning.InstanceRunning() Then
             MessageBox.Show(Text & " is running!", "Information", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End
         End If
 
         Try
-            Dim sReg As String = VMPCL.MyClsDetermineRegister.DetermineRegistered
+            Dim sReg As String = WMPCL.MyClsDetermineRegister.DetermineRegistered
             Select Case sReg
                 Case Is = "Registered"
                 Case Is = "Expired"
@@ -84,7 +85,7 @@ Partial Public Class frmDiskSize
                 Case Else
                     Me.Text &= " (Unregistered - " & sReg & " days left" & ")"
             End Select
-            If Not VMPCL.DeterminePassword.DeterminePWD() Then
+            If Not WMPCL.StartupPassword.IsDetectPasswordOK() Then
                 End
             End If
         Catch ex As Exception
@@ -130,8 +131,8 @@ Partial Public Class frmDiskSize
         Try
             tvDirectory.Nodes.Clear()
             picChart.Image = Nothing
-            ' The first three characters are taken as the drive root, e.g. "C:\".
-            Dim sDrive As String = cboDrives.Text.Substring(0, 3)
+            ' The list holds drive roots as the system names them, e.g. "C:\".
+            Dim sDrive As String = cboDrives.Text
             Dim lTotal As String = Filesystem.GetTotalSpace(sDrive)
             Dim lFree As String = Filesystem.GetFreeSpace(sDrive)
             ' lTotal and lFree are strings, converted implicitly for the division. "0.0%" scales
@@ -276,7 +277,7 @@ Partial Public Class frmDiskSize
     ''' lets the Drive and SingleDirectory targets survive.
     ''' </summary>
     Private Sub RefreshTreeData()
-        Dim strDrive As String = cboDrives.Text.Substring(0, 3)
+        Dim strDrive As String = cboDrives.Text
         If Not (tvDirectory.SelectedNode Is Nothing) Then
             _RegreshTarget = RefreshTargets.Directory
         End If
@@ -369,7 +370,7 @@ Partial Public Class frmDiskSize
         Dim myOtherXMLSort As XMLSort
         Dim astrPath As System.Array
         For Each oChildXML As System.Xml.XmlNode In oXMLNode.ChildNodes
-            astrPath = oChildXML.Attributes("pathname").Value.ToString().Split("\")
+            astrPath = oChildXML.Attributes("pathname").Value.ToString().Split(System.IO.Path.DirectorySeparatorChar)
             lngTheseFiles = Convert.ToInt64(oChildXML.Attributes("filesize").Value)
             lngChildDirLen = Convert.ToInt64(oChildXML.Attributes("subdirsize").Value) + lngTheseFiles
             myOtherXMLSort.SortType = _SortType
@@ -682,3 +683,4 @@ Partial Public Class frmDiskSize
         DrawPieChart(sPath)
     End Sub
 End Class
+End Namespace

@@ -72,7 +72,7 @@ Partial Public Class frmMain
         Await UpdateLoadingMessage("Indexing files and folders...")
 
         ' Update folder sizes on background thread
-        Await Task.Run(Sub() UpdateCurrentDirectorySizeWholeArray(currentNodesSnapshot), token)
+        Await Task.Run(Sub() BuildIndexes(currentNodesSnapshot), token)
 
         token.ThrowIfCancellationRequested()
 
@@ -97,6 +97,7 @@ Partial Public Class frmMain
 
         ' Back to UI thread
         Await InvokeOnUIAsync(Sub()
+                                  UpdateAdvTreeNode(atDirectory, parentNode, BuildChildrenNodes(_currentAllNodes, _currentFolderSizes, folderPath, 1, token))
                               End Sub)
 
         token.ThrowIfCancellationRequested()

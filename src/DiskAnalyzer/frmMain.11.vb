@@ -22,22 +22,16 @@ Namespace DiskAnalyzer
                 ' The token only stops the task from starting. GetFilesPie does not see it, so the
                 ' check below throws away results from a refresh that a newer call has since
                 ' replaced.
-                Dim values = Await Task.Run(Function() GetFilesPie(filesNode), ct)
+                Dim values = Await Task.Run(Function() ComputeFilesPie(filesNode), ct)
                 ct.ThrowIfCancellationRequested()
                 Await InvokeOnUIAsync(Sub()
                                           If values IsNot Nothing Then
-                                              pieBytes.Series(0).PointsSource = values
-                                              lblTitleFY.Visible = True
+                                              UpdateChartWithSeries(pieChart, values)
                                           Else
                                               ' A Nothing result clears the chart with an empty
-                                              ' list and hides the title rather than leaving stale
-                                              ' slices.
-                                              pieBytes.Series(0).PointsSource = New List(Of DevComponents.DotNetBar.Charts.PieSeriesPoint)()
-                                              lblTitleFY.Visible = False
+                                              ' list rather than leaving stale slices.
+                                              UpdateChartWithSeries(pieChart, New List(Of DevComponents.DotNetBar.Charts.PieSeriesPoint)())
                                           End If
-
-                                          pieBytes.PlotAreaPadding = New System.Windows.Forms.Padding()
-                                          pieBytes.Refresh()
                                       End Sub)
             Catch ex As OperationCanceledException
             Catch ex As Exception
@@ -60,12 +54,11 @@ Namespace DiskAnalyzer
             If ct.IsCancellationRequested Then Return
 
             ' No exception handling here, so errors from GetTreePie reach the caller.
-            Dim values = Await Task.Run(Function() GetTreePie(node), ct)
+            Dim values = Await Task.Run(Function() ComputePieChartPoints(node, TryCast(node.Tag, String)), ct)
             If ct.IsCancellationRequested Then Return
 
             Await InvokeOnUIAsync(Sub()
-                                      pieBytes.Series(0).PointsSource = values
-                                      pieBytes.Refresh()
+                                      UpdateChartWithSeries(pieChart, values)
                                   End Sub)
         End Function
 
@@ -200,7 +193,7 @@ Namespace DiskAnalyzer
             cts = New CancellationTokenSource()
 
             Try
-                Await PopulateAdvTreeAsync(drive.Name, cts.Token)
+                Await PopulateFolderAdvTreeAsync(drive.Name)
                 ' Reached only when the scan finishes. A cancelled or failed scan leaves the drive
                 ' unmarked.
                 MarkDriveScanned(drive)

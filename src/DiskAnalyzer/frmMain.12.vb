@@ -132,7 +132,7 @@ Partial Public Class frmMain
                        CancellationToken.None)
                 Try
                     Dim childNodes() As Node =
-                        Await Task.Run(Function() data.BuildAndBindAdvTree(token), token)
+                        Await Task.Run(Function() BuildChildrenNodes(data.AllNodes, data.FolderSizes, data.Path, data.Depth + 1, token), token)
                     ' Results are dropped if the scan was cancelled during the build, so the
                     ' placeholder child stays in place.
                     If token.IsCancellationRequested Then Exit Sub
@@ -156,6 +156,28 @@ Partial Public Class frmMain
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' Runs the operation on the node and on every node below it.
+    ''' </summary>
+    Private Shared Sub ApplyOperationToNodeRecursively(node As Node, operation As Action(Of Node))
+        operation(node)
+        For Each child As Node In node.Nodes
+            ApplyOperationToNodeRecursively(child, operation)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Gives a lazily loaded node its icon, and when it is the selected node, makes it the
+    ''' current parent path and the top of the navigation history.
+    ''' </summary>
+    Private Sub UpdateParentPathAndHistory(node As Node)
+        If IsFilesNode(node) Then BindFileNodeIcon(node) Else SyncFolderNodeIconForExpandState(node)
+        If node Is atDirectory.SelectedNode Then
+            currentParentPath = If(node.Tag?.ToString(), String.Empty)
+            RebuildHistoryAfterRescan(node)
+        End If
+    End Sub
 #End Region
 
 #Region "ContextMenuStrip - Export results"
@@ -164,7 +186,7 @@ Partial Public Class frmMain
                              "CSV files (*.csv)|*.csv",
                              "csv",
                              strExportCsvDoneAsk,
-                             AddressOf ExportResultsToCSV)
+                             AddressOf ExportScanResultAsCsv)
     End Sub
 
     Private Async Sub biExportTreeStructureToTxt_Click(sender As Object, e As EventArgs) Handles biExportTreeStructureToTxt.Click
@@ -172,7 +194,7 @@ Partial Public Class frmMain
                              "Text files (*.txt)|*.txt",
                              "txt",
                              strExportTxtDoneAsk,
-                             AddressOf ExportTreeStructureToTxt)
+                             AddressOf ExportScanResultAsTxt)
     End Sub
 
     ''' <summary>

@@ -96,8 +96,9 @@ Partial Public Class frmMain
 	''' Used to enforce a depth cap so system noise does not flood the UI.
 	''' </summary>
 	Private Function IsSystemDrive(ByVal root As String) As Boolean
-		' Both sides drop the trailing backslash, so "C:\" matches "C:".
-		Dim systemDrive As String = Path.GetPathRoot(Environment.SystemDirectory).TrimEnd("\"c)
+		' Both sides drop the trailing backslash, so "C:\" matches "C:". Mono has no system
+		' directory; its system drive is "/".
+		Dim systemDrive As String = If(Environment.SystemDirectory = "", "/", Path.GetPathRoot(Environment.SystemDirectory)).TrimEnd("\"c)
 		Return String.Equals(systemDrive, root.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase)
 	End Function
 	''' <summary>
@@ -154,7 +155,7 @@ Partial Public Class frmMain
 		Dim allDescendants As List(Of String) =
 		allNodes.Where(Function(n) n.Attributes.HasFlag(FileAttributes.Directory)).
 				Select(Function(n) n.FullName).
-				Where(Function(dir) dir.Length > rootPath.Length AndAlso dir.StartsWith(rootPath & "\", StringComparison.OrdinalIgnoreCase)).
+				Where(Function(dir) dir.Length > rootPath.Length AndAlso dir.StartsWith(rootPath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)).
 				OrderByDescending(Function(dir) PathDepth(dir)).ToList()
 
 		Dim total As Long = 0

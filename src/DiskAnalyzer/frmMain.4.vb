@@ -1,7 +1,7 @@
 Imports DevComponents.AdvTree
 Imports DevComponents.DotNetBar
 Imports DevComponents.DotNetBar.Charts
-Imports SOLVIREX.VolumeFilesystemScanner
+Imports WMPCL.VolumeFilesystemScanner
 Namespace DiskAnalyzer
 
 Partial Public Class frmMain
@@ -52,7 +52,7 @@ Partial Public Class frmMain
 
         _pieContextMenuBar = New ContextMenuBar() With {
         .Style = eDotNetBarStyle.OfficeMobile2014,
-        .Font = SOLVIREX.FormSetting.GetNewFont(Font) ' Inherit global font
+        .Font = WMPCL.FormSetting.GetNewFont(Font) ' Inherit global font
       }
         _pieContextRoot = New ButtonItem() With {.Name = "biPieContextRoot"}
         _pieContextMenuBar.Items.Add(_pieContextRoot)
@@ -365,6 +365,17 @@ Partial Public Class frmMain
             path = path.Substring(0, path.Length - 7) ' Remove last 7 characters
         End If
         Return path
+    End Function
+
+    ''' <summary>
+    ''' True for the path of a folder directly inside parentPath, or for parentPath's own
+    ''' "[Files]" entry; a child folder's "[Files]" entry is not a direct child.
+    ''' </summary>
+    Private Shared Function IsDirectChildOrFilesNode(key As String, parentPath As String) As Boolean
+        If key.EndsWith("[Files]", StringComparison.OrdinalIgnoreCase) Then
+            Return String.Equals(key, parentPath & "[Files]", StringComparison.OrdinalIgnoreCase)
+        End If
+        Return String.Equals(IO.Path.GetDirectoryName(key), parentPath, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Function ComputePieChartPoints(selectedNode As Node, selectedNodePath As String) As List(Of PieSeriesPoint)

@@ -3,8 +3,8 @@ Imports System.Runtime.InteropServices
 Imports DevComponents.AdvTree
 Imports DevComponents.DotNetBar
 Imports DevComponents.DotNetBar.Charts
-Imports SOLVIREX
-Imports SOLVIREX.VolumeFilesystemScanner
+Imports WMPCL
+Imports WMPCL.VolumeFilesystemScanner
 
 Namespace DiskAnalyzer
 Partial Public Class frmMain

@@ -38,7 +38,7 @@ Partial Public Class frmMain
             Dim resultList As List(Of VolumeFilesystemScanner.VolumeNode) = Await Task.Run(Function() _
                 VolumeFilesystemScanner.GetAllNodesOnVolume(folderPath, False, token), token)
 
-            Await Task.Run(Sub() PrecalculateVolumeNodeSizes(resultList, True, token), token)
+            Await Task.Run(Sub() BuildIndexes(resultList), token)
 
             ' Task.Run's token only stops a task that has not started yet, so check here to skip
             ' size calculation. Exit Function still runs Finally, which hides the panel.
@@ -46,7 +46,7 @@ Partial Public Class frmMain
 
             Await UpdateLoadingMessage("Calculating folder sizes...")
             Dim folderResults As Dictionary(Of String, Long) =
-                Await Task.Run(Function() GetFolderSizesByParent(resultList), token)
+                Await Task.Run(Function() ComputeAllFolderSizes(resultList, folderPath), token)
 
             _currentAllNodes = resultList
             _currentFolderSizes = folderResults
@@ -59,10 +59,11 @@ Partial Public Class frmMain
 
             Await UpdateLoadingMessage("Building tree view...")
             ' The node is built off the UI thread and only added to the tree on it.
-            Dim rootNode = Await Task.Run(Function() BuildTreeViewNode(resultList, _scanRootTotalBytes), token)
+            Dim rootNode = Await Task.Run(Function() BuildTreeInMemory(resultList, folderResults, folderPath, 0, token), token)
 
             Await InvokeOnUIAsync(
                 Sub()
+                    rootNode.Text = ComposeRootNodeText(rootNode.Text, _scanRootTotalBytes)
                     atDirectory.Nodes.Add(rootNode)
                     atDirectory.RefreshRequested = True
                 End Sub)
@@ -76,6 +77,7 @@ Partial Public Class frmMain
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         Finally
+            _isInitialFolderLoad = False
             ' Errors while hiding are ignored so they do not replace the exception being handled.
             Try
                 If InvokeRequired Then

@@ -30,9 +30,8 @@ Partial Public Class frmMain
         ' Set up the data structures
         Dim driveInfo = New DriveInfo(drivePath)
 
-        ' The token only stops the task from starting; once LoadVolume runs, it finishes even if
-        ' cancellation is requested.
-        Dim volumeNodesTask = Task.Run(Function() VolumeLoader.LoadVolume(driveInfo.RootDirectory.FullName), token)
+        ' The scan checks the token as it reads, so a cancellation stops it part-way.
+        Dim volumeNodesTask = Task.Run(Function() VolumeFilesystemScanner.GetAllNodesOnVolume(driveInfo.RootDirectory.FullName, False, token), token)
         Dim volumeNodes = Await volumeNodesTask
 
 #Region "Loading Pic"
@@ -40,7 +39,7 @@ Partial Public Class frmMain
 #End Region
 
         Await Task.Run(Sub()
-                           AddNodesToParentAsync(driveInfo.Name, volumeNodes, parentNode)
+                           BuildIndexes(volumeNodes)
                        End Sub, token)
 
 #Region "Loading Pic"
@@ -51,14 +50,15 @@ Partial Public Class frmMain
 
         _scanRootTotalBytes = GetDriveTotalBytesSafe(driveInfo)
 
-        Dim treeFolderSizePair = Await Task.Run(Function() AddFolderSizesToTree(driveInfo.Name, volumeNodes, parentNode), token)
+        Dim treeFolderSizePair = Await Task.Run(Function() (ComputeAllFolderSizes(volumeNodes, driveInfo.Name), parentNode), token)
         Dim allFolderSizes = treeFolderSizePair.Item1
         Dim rootNode = treeFolderSizePair.Item2
 
         ' Ensure UI update is on the main thread
         Await InvokeOnUIAsync(Sub()
-                                  tree.RefreshNodes()
-                                  UpdateChanges()
+                                  UpdateAdvTreeNode(atDirectory, parentNode, BuildChildrenNodes(volumeNodes, allFolderSizes, driveInfo.Name, 1, token))
+                                  UpdateExportButtonState()
+                                  SetControlStatus()
                               End Sub)
 
         ' These are set only after the tree is rebuilt, so if an earlier step throws or is

@@ -94,7 +94,6 @@ Partial Public Class frmMain
     Private _pendingShellAnalyzeFolder As String
     Private Const NodeIconBaseSize As Integer = 20
 
-    Private Const PieSliceNumericCap As Double = 2000000000.0
     Private Const MAX_DEPTH_SYSTEM As Integer = 4
     Private Const TxtNameColumnWidth As Integer = 100
 
@@ -301,6 +300,15 @@ Partial Public Class frmMain
         Opacity = 100 'Control the Fading animation effect using preset Opacity = 0 in the form designer
         'Set the initiated flag to enable the CheckedChanged handling
         _initFinished = True
+    End Sub
+
+    ''' <summary>
+    ''' Analyzes the folder that Load recorded from the startup arguments, once the window shows.
+    ''' </summary>
+    Private Async Sub frmMain_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        Dim folderPath As String = _pendingShellAnalyzeFolder
+        _pendingShellAnalyzeFolder = Nothing
+        Await AnalyzeFolderPathAsync(folderPath)
     End Sub
 
     Private Sub InitShellContextMenu()
