@@ -151,11 +151,11 @@ Partial Public Class frmDiskSize
     End Sub
 
     ''' <summary>
-    ''' Only the first character is used, so "C:\" maps to "C.xml" and each drive letter holds one
-    ''' saved scan.
+    ''' The drive root without its colon and separators names the file, so "C:\" maps to "C.xml"
+    ''' and each drive holds one saved scan.
     ''' </summary>
     Private Function DriveToFilename(ByVal sPath As String) As String
-        Return Application.StartupPath & "\DiskAnalyzerXML\" & sPath(0) & ".xml"
+        Return Application.StartupPath & "\DiskAnalyzerXML\" & sPath.TrimEnd(Path.DirectorySeparatorChar, ":"c).Replace(Path.DirectorySeparatorChar, "_"c) & ".xml"
     End Function
 
     Private Sub LoadFromXML(ByVal sPath As String)

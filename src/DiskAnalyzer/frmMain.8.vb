@@ -70,6 +70,7 @@ Partial Public Class frmMain
 
             Await PopulatePieChartDataForNode(atDirectory.SelectedNode, resultList, folderResults)
             AddSeriesToPieChart(pieChart, atDirectory.SelectedNode)
+            UpdateExportButtonState()
             SetControlStatus()
             ApplyDefaultSort()
         Catch ex As OperationCanceledException

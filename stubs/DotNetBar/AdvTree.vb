@@ -164,10 +164,12 @@ Namespace DevComponents.AdvTree
         Implements IEnumerable(Of Node)
         Private ReadOnly _items As TreeNodeCollection
         Private ReadOnly _tree As Func(Of AdvTree)
+        Private ReadOnly _isTreeRoot As Boolean
 
-        Friend Sub New(items As TreeNodeCollection, tree As Func(Of AdvTree))
+        Friend Sub New(items As TreeNodeCollection, tree As Func(Of AdvTree), Optional isTreeRoot As Boolean = False)
             _items = items
             _tree = tree
+            _isTreeRoot = isTreeRoot
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -182,9 +184,12 @@ Namespace DevComponents.AdvTree
             End Get
         End Property
 
+        ''' <summary>Adds a node; the first node added to an empty tree becomes its selection.</summary>
         Public Sub Add(node As Node)
             _items.Add(node.TreeNode)
-            _tree()?.BindImages(node)
+            Dim tree = _tree()
+            tree?.BindImages(node)
+            If _isTreeRoot AndAlso tree.SelectedNode Is Nothing Then tree.SelectedNode = node
         End Sub
 
         Public Sub AddRange(nodes As Node())
@@ -243,7 +248,7 @@ Namespace DevComponents.AdvTree
         Public Event NodeClick(sender As Object, e As TreeNodeMouseEventArgs)
 
         Public Sub New()
-            Nodes = New NodeCollection(MyBase.Nodes, Function() Me)
+            Nodes = New NodeCollection(MyBase.Nodes, Function() Me, True)
             MyBase.ImageList = _images
             HideSelection = False
         End Sub
