@@ -183,19 +183,24 @@ Partial Public Class frmDiskSize
     Private Sub StartScan()
         Me.Cursor = Cursors.WaitCursor
         Try
+            ' Mono's TreeView selects each next node while it clears, and AfterSelect would turn the
+            ' target into Directory, so the target is kept across the clear.
+            Dim target As RefreshTargets = _RegreshTarget
             tvDirectory.Nodes.Clear()
+            _RegreshTarget = target
             picChart.Image = Nothing
             picChart.Enabled = False
             ' The stored TreeNode no longer exists once the tree is cleared.
             _PieSelectedNode = Nothing
             RefreshTreeData()
-            tvDirectory.SelectedNode = tvDirectory.Nodes(0)
-            picChart.Enabled = True
-            ' Only a drive scan is saved, so only it reports a saved result.
+            ' Only a drive scan is saved, so only it reports a saved result. This is read before the
+            ' selection below, whose AfterSelect sets the target to Directory.
             If _RegreshTarget = RefreshTargets.Drive Then
                 DotNetBarManager1.Bars("statusBar1").Items("LIStatus").Text = cboDrives.Text & " analyzed completely and the result saved!"
 
             End If
+            tvDirectory.SelectedNode = tvDirectory.Nodes(0)
+            picChart.Enabled = True
         Catch ex As Exception
         End Try
         Me.Cursor = Cursors.Default

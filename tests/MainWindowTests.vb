@@ -252,6 +252,7 @@ Public Class MainWindowTests
                      Await WaitUntil(Function() f.NodeOf(t.P("Docs") & "[Files]") IsNot Nothing)
                      ClickSlice(f, t.P("Docs") & "[Files]", MouseButtons.Left)
                      Await WaitUntil(Function() Equals(f.Tree.SelectedNode?.Tag, t.P("Docs") & "[Files]"))
+                     Await WaitUntil(Function() f.Pie.ChartSeries.SelectMany(Function(s) s.SeriesPoints).Any(Function(p) CStr(p.Tag).Contains("|ext:")))
                      ClickSlice(f, t.P("Docs") & "|ext:.pdf", MouseButtons.Right)
                      Dim menu = GetF(Of ButtonItem)(f, "_pieContextRoot").SubItems
                      Assert.Equal({"Open Folder", "Explore Folder", "Rescan Branch"}, menu.Select(Function(i) i.Text).ToArray())
