@@ -198,7 +198,10 @@ Namespace DevComponents.DotNetBar
 
         Protected Overrides Sub UpdateView(v As ToolStripItem)
             MyBase.UpdateView(v)
-            DirectCast(DirectCast(v, ToolStripControlHost).Control, CheckBox).Checked = _checked
+            Dim cb = DirectCast(DirectCast(v, ToolStripControlHost).Control, CheckBox)
+            cb.Text = Text
+            cb.Checked = _checked
+            v.Size = cb.PreferredSize
         End Sub
     End Class
 
