@@ -107,20 +107,6 @@ Namespace DevComponents.DotNetBar.Charts
         Public ReadOnly Property SeriesPoints As New List(Of PieSeriesPoint)
     End Class
 
-    ''' <summary>Series of a chart; any change repaints the chart control that shows it.</summary>
-    Public Class PieSeriesCollection
-        Inherits Collection(Of PieSeries)
-        Friend Changed As Action
-        Protected Overrides Sub InsertItem(index As Integer, item As PieSeries)
-            MyBase.InsertItem(index, item)
-            Changed?.Invoke()
-        End Sub
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems()
-            Changed?.Invoke()
-        End Sub
-    End Class
-
     Public Class PieSelectionChangedEventArgs
         Inherits EventArgs
     End Class
@@ -136,7 +122,7 @@ Namespace DevComponents.DotNetBar.Charts
         Public Property Name As String
         Public Property MouseClickSliceAction As MouseClickSliceAction
         Public ReadOnly Property Legend As New ChartLegend()
-        Public ReadOnly Property ChartSeries As New PieSeriesCollection()
+        Public ReadOnly Property ChartSeries As New NotifyingCollection(Of PieSeries)()
 
         Public Sub New()
             ChartSeries.Changed = Sub() Update()

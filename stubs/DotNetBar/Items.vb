@@ -41,10 +41,28 @@ Namespace DevComponents.DotNetBar
         MiddleCenter
     End Enum
 
-    ''' <summary>Items of a bar or of a drop-down; any change redraws the view that shows them.</summary>
-    Public Class SubItemsCollection
-        Inherits Collection(Of BaseItem)
+    ''' <summary>A collection that calls Changed after every change, so the control showing it can redraw.</summary>
+    Public Class NotifyingCollection(Of T)
+        Inherits Collection(Of T)
         Friend Changed As Action
+
+        Protected Overrides Sub InsertItem(index As Integer, item As T)
+            MyBase.InsertItem(index, item)
+            Changed?.Invoke()
+        End Sub
+        Protected Overrides Sub RemoveItem(index As Integer)
+            MyBase.RemoveItem(index)
+            Changed?.Invoke()
+        End Sub
+        Protected Overrides Sub ClearItems()
+            MyBase.ClearItems()
+            Changed?.Invoke()
+        End Sub
+    End Class
+
+    ''' <summary>Items of a bar or of a drop-down.</summary>
+    Public Class SubItemsCollection
+        Inherits NotifyingCollection(Of BaseItem)
 
         Public Sub AddRange(items As BaseItem())
             For Each it In items
@@ -57,19 +75,6 @@ Namespace DevComponents.DotNetBar
                 Return Me.FirstOrDefault(Function(i) i.Name = name)
             End Get
         End Property
-
-        Protected Overrides Sub InsertItem(index As Integer, item As BaseItem)
-            MyBase.InsertItem(index, item)
-            Changed?.Invoke()
-        End Sub
-        Protected Overrides Sub RemoveItem(index As Integer)
-            MyBase.RemoveItem(index)
-            Changed?.Invoke()
-        End Sub
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems()
-            Changed?.Invoke()
-        End Sub
     End Class
 
     Public MustInherit Class BaseItem
