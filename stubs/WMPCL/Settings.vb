@@ -127,12 +127,15 @@ Namespace WMPCL
             If Environment.OSVersion.Platform = PlatformID.Win32NT OrElse String.IsNullOrEmpty(exe) Then
                 Return Process.GetProcessesByName(current.ProcessName).Any(Function(p) p.Id <> current.Id)
             End If
-            ' Under Mono every program is a mono process; its command line names the program.
+            ' Under Mono every program runs in a process of the same command as this one (a
+            ' launcher such as xvfb-run differs), and its command line names the program.
+            Dim ownCommand = File.ReadAllText("/proc/self/comm")
             For Each procDir In Directory.GetDirectories("/proc")
                 Dim pid As Integer
                 If Not Integer.TryParse(Path.GetFileName(procDir), pid) OrElse pid = current.Id Then Continue For
                 Try
-                    If File.ReadAllText(Path.Combine(procDir, "cmdline")).Split(ChrW(0)).Contains(exe) Then Return True
+                    If File.ReadAllText(Path.Combine(procDir, "comm")) = ownCommand AndAlso
+                       File.ReadAllText(Path.Combine(procDir, "cmdline")).Split(ChrW(0)).Contains(exe) Then Return True
                 Catch ex As IOException
                 Catch ex As UnauthorizedAccessException
                 End Try
