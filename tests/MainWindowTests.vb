@@ -290,6 +290,7 @@ Public Class MainWindowTests
                      Await WaitUntil(Function() f.FolderSizes(t.Root) = TestTree.TrueSize(t.Root) AndAlso f.NodeOf(photos).Nodes.Count > 0 AndAlso f.Item(Of ButtonItem)("biRescanBranch").Enabled)
                      Assert.Equal($"{f.Size(TestTree.TrueSize(photos))} - Photos", f.NodeOf(photos).Text)
                      Assert.Equal($"{f.Size(TestTree.TrueSize(t.P("Media")))} - Media", f.NodeOf(t.P("Media")).Text)
+                     Assert.Equal($"{Path.GetFileName(t.Root)} (Total: {f.Size(TestTree.TrueSize(t.Root))})", f.Tree.Nodes(0).Text)
                      Assert.Equal($"{f.Size(10000)} - [1 Files]", f.NodeOf(photos & "[Files]").Text)
                      Assert.NotNull(f.NodeOf(photos & Path.DirectorySeparatorChar & "2024"))
                      Assert.NotNull(f.NodeOf(t.P("Docs")))

@@ -189,7 +189,7 @@ Partial Public Class frmMain
         End While
 
         ' Labels are refreshed by walking tree parents, not paths; the root node's text has no " -
-        ' ", so UpdateNodeSizeLabel leaves it unchanged.
+        ' ", so UpdateNodeSizeLabel leaves it unchanged and it is relabelled below.
         Dim n = branchNode.Parent
         While n IsNot Nothing
             Dim nodePath = TryCast(n.Tag, String)
@@ -201,6 +201,13 @@ Partial Public Class frmMain
             End If
             n = n.Parent
         End While
+
+        ' The root's label, "name (Total: size)", follows the new root total as well.
+        Dim rootTotal As Long
+        If _currentFolderSizes.TryGetValue(If(_currentRootPath, ""), rootTotal) AndAlso atDirectory.Nodes.Count > 0 Then
+            _scanRootTotalBytes = rootTotal
+            RelabelTreeNodeRecursive(atDirectory.Nodes(0))
+        End If
     End Sub
 
     ''' <summary>
