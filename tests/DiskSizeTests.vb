@@ -29,17 +29,28 @@ Friend Module DiskSizeWindow
         Return f
     End Function
 
-    ''' <summary>Shows the window and runs its Load handler, then analyzes a folder as Analyze Folder does after its dialog.</summary>
+    ''' <summary>Shows the window and runs its Load handler, then analyzes a folder when one is given.</summary>
     Public Function OpenOn(folder As String) As DiskSize
         Dim f = Create()
         f.Show()
         CallOn(f, "Form1_Load", f, EventArgs.Empty)
-        If folder IsNot Nothing Then
-            SetF(f, "SelectDirectory", folder)
-            SetF(f, "_RegreshTarget", EnumValue("RefreshTargets", 3))
-            CallOn(f, "StartScan")
-        End If
+        If folder IsNot Nothing Then AnalyzeFolder(f, folder)
         Return f
+    End Function
+
+    ''' <summary>What Analyze Folder does after its folder dialog.</summary>
+    Public Sub AnalyzeFolder(f As DiskSize, folder As String)
+        SetF(f, "SelectDirectory", folder)
+        SetF(f, "_RegreshTarget", EnumValue("RefreshTargets", 3))
+        CallOn(f, "StartScan")
+    End Sub
+
+    ''' <summary>A point of the picture box that lies on the given slice of the window's pie.</summary>
+    Public Function PointOnSlice(f As DiskSize, slice As Integer) As Point
+        Dim pic = GetF(Of PictureBox)(f, "picChart")
+        Dim chart = GetF(Of Global.DiskAnalyzer.SpaceCalc.PieChart)(f, "_PieChart")
+        Return Enumerable.Range(0, pic.Width \ 4).SelectMany(Function(x) Enumerable.Range(0, pic.Height \ 4).Select(Function(y) New Point(x * 4, y * 4))).
+            First(Function(p) chart.SelectSlice(p.X, p.Y, pic) = slice)
     End Function
 
     Public Function Tree(f As DiskSize) As TreeView
@@ -94,9 +105,7 @@ Public Class DiskSizeTests
                     combo.SelectedItem = TestDrive
                     Assert.Equal("Saved disk data received completely.", Status(f))
 
-                    SetF(f, "SelectDirectory", t.Root)
-                    SetF(f, "_RegreshTarget", [Enum].ToObject(GetType(DiskSize).GetNestedType("RefreshTargets", BindingFlags.NonPublic), 3))
-                    CallOn(f, "StartScan")
+                    AnalyzeFolder(f, t.Root)
                     Dim texts = Tree(f).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text.Trim()).ToArray()
                     Assert.Equal({"0.00 MB [Files]", "0.18 MB Media", "0.01 MB Docs", "0.00 MB Deep", "0.00 MB Empty"}, texts.Select(Function(x) x.Replace(","c, "."c)).ToArray())
                     Assert.Equal(t.Root, Xml(f).DocumentElement.FirstChild.Attributes("pathname").Value)
@@ -113,16 +122,13 @@ Public Class DiskSizeTests
                     Dim tree = DiskSizeWindow.Tree(f)
                     Dim pic = GetF(Of PictureBox)(f, "picChart")
                     Assert.NotNull(pic.Image)
-                    Dim chart = GetF(Of Global.DiskAnalyzer.SpaceCalc.PieChart)(f, "_PieChart")
-                    Dim hit = Enumerable.Range(0, pic.Width \ 4).SelectMany(Function(x) Enumerable.Range(0, pic.Height \ 4).Select(Function(y) New Point(x * 4, y * 4))).
-                        First(Function(p) chart.SelectSlice(p.X, p.Y, pic) = 1)
+                    Dim hit = PointOnSlice(f, 1)
                     CallOn(f, "picChart_MouseMove", pic, New MouseEventArgs(MouseButtons.None, 0, hit.X, hit.Y, 0))
                     Assert.Equal(tree.Nodes(1).Text.Trim(), GetF(Of ToolTip)(f, "ttGraph").GetToolTip(pic))
                     CallOn(f, "picChart_MouseDown", pic, New MouseEventArgs(MouseButtons.Left, 1, hit.X, hit.Y, 0))
                     Assert.Equal(t.P("Media"), tree.SelectedNode.Tag)
 
-                    Dim photosSlice = Enumerable.Range(0, pic.Width \ 4).SelectMany(Function(x) Enumerable.Range(0, pic.Height \ 4).Select(Function(y) New Point(x * 4, y * 4))).
-                        First(Function(p) chart.SelectSlice(p.X, p.Y, pic) = 0)
+                    Dim photosSlice = PointOnSlice(f, 0)
                     CallOn(f, "picChart_MouseDown", pic, New MouseEventArgs(MouseButtons.Right, 1, photosSlice.X, photosSlice.Y, 0))
                     Dim menu = GetF(Of ContextMenuStrip)(f, "CMSTreeviewPopup")
                     Assert.True(menu.Visible)

@@ -219,10 +219,8 @@ Namespace DevComponents.DotNetBar.Charts
     End Class
 
     Public Class ChartPanel
-        Private ReadOnly _host As ChartControl
         Public ReadOnly Property ChartContainers As New PieChartCollection()
         Friend Sub New(host As ChartControl)
-            _host = host
             ChartContainers.Host = host
         End Sub
     End Class
