@@ -105,6 +105,16 @@ Friend Module Priv
     Public Sub Click(item As DevComponents.DotNetBar.BaseItem)
         CallOn(item, "RaiseClick")
     End Sub
+
+    ''' <summary>Moves the mouse over the strip's item with the given text, presses and releases it.</summary>
+    Public Function ClickStrip(strip As ToolStrip, text As String) As ToolStripItem
+        Dim item = strip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = text)
+        Dim x = item.Bounds.X + item.Bounds.Width \ 2, y = item.Bounds.Y + item.Bounds.Height \ 2
+        For Each handler In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+            CallOn(strip, handler, New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+        Next
+        Return item
+    End Function
 End Module
 
 ''' <summary>

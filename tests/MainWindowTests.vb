@@ -184,6 +184,12 @@ Public Class MainWindowTests
                      Assert.Null(f.NodeOf(t.P("Empty")))
                      Assert.Equal(root.Nodes.Count, f.PieLabels.Length)
                      Assert.Contains($"Media ({f.Size(TestTree.TrueSize(t.P("Media")))})", f.PieLabels)
+
+                     Await f.SelectFolder(t.P("Docs"))
+                     Await CallAsync(f, "AnalyzeFolderPathAsync", t.P("Media"))
+                     Assert.Same(f.Tree.Nodes(0), f.Tree.SelectedNode)
+                     Await WaitUntil(Function() f.PieLabels.Length = 2)
+                     Assert.Equal({"Photos", "Video"}, f.PieLabels.Select(Function(l) l.Split(" "c)(0)).OrderBy(Function(l) l).ToArray())
                  End Function)
     End Sub
 
@@ -329,7 +335,8 @@ Public Class MainWindowTests
         Try
             OnWindow(Async Function(f, t)
                          Await f.Analyze(t.Root)
-                         Click(f.Item(Of ButtonItem)("biUnitMB"))
+                         Dim unit = DirectCast(ClickStrip(GetF(Of ToolStrip)(f, "Bar1"), f.Item(Of ButtonItem)("biUnit").Text), ToolStripDropDownItem)
+                         ClickStrip(unit.DropDown, f.Item(Of ButtonItem)("biUnitMB").Text)
                          Dim root = f.Tree.Nodes(0)
                          Assert.EndsWith(" MB)", root.Text)
                          Assert.All(root.Nodes, Sub(n) Assert.Matches("^\d+[.,]\d\d MB - ", n.Text))

@@ -206,7 +206,9 @@ Namespace DevComponents.AdvTree
             _items.RemoveAt(index)
         End Sub
 
+        ''' <summary>Clearing the tree's own nodes leaves it with no selection, as Mono's TreeView would not.</summary>
         Public Sub Clear()
+            If _isTreeRoot Then _tree().SelectedNode = Nothing
             _items.Clear()
         End Sub
 

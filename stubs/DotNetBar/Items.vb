@@ -196,7 +196,7 @@ Namespace DevComponents.DotNetBar
         End Property
 
         Protected Overrides Function NewView(inMenu As Boolean) As ToolStripItem
-            Dim cb As New CheckBox() With {.AutoSize = True, .BackColor = Color.Transparent}
+            Dim cb As New CheckBox() With {.AutoSize = True}
             AddHandler cb.CheckedChanged, Sub() Checked = cb.Checked
             Return New ToolStripControlHost(cb)
         End Function
@@ -215,14 +215,35 @@ Namespace DevComponents.DotNetBar
         Private _checked As Boolean
         Private _image As Image
         Private _copyOf As ButtonItem
+        Private _autoExpandOnClick As Boolean
         Public ReadOnly Property SubItems As New SubItemsCollection()
-        Public Property AutoExpandOnClick As Boolean
         Public Property AutoCollapseOnClick As Boolean = True
         Public Property ButtonStyle As eButtonStyle
         Public Property ImagePosition As eImagePosition
         Public Property Symbol As String = ""
         Public Property SymbolSet As eSymbolSet
         Public Property OptionGroup As String = ""
+
+        Public Sub New()
+            SubItems.Changed = AddressOf ReplaceBarViews
+        End Sub
+
+        Public Property AutoExpandOnClick As Boolean
+            Get
+                Return _autoExpandOnClick
+            End Get
+            Set(value As Boolean)
+                _autoExpandOnClick = value
+                ReplaceBarViews()
+            End Set
+        End Property
+
+        ''' <summary>True when a click opens the SubItems rather than raising Click.</summary>
+        Private ReadOnly Property HasDropDown As Boolean
+            Get
+                Return SubItems.Count > 0 OrElse _autoExpandOnClick
+            End Get
+        End Property
 
         Public Property Checked As Boolean
             Get
@@ -272,20 +293,34 @@ Namespace DevComponents.DotNetBar
             Dim v As ToolStripItem
             If inMenu Then
                 v = New ToolStripMenuItem()
-            ElseIf SubItems.Count > 0 OrElse AutoExpandOnClick Then
+            ElseIf HasDropDown Then
                 v = New ToolStripDropDownButton()
             Else
                 v = New ToolStripButton()
             End If
-            Dim dd = TryCast(v, ToolStripDropDownItem)
-            If dd IsNot Nothing Then
+            If HasDropDown Then
                 ' The drop-down is filled when it opens, so items added later show too.
+                Dim dd = DirectCast(v, ToolStripDropDownItem)
                 dd.DropDownItems.Add(New ToolStripMenuItem())
                 AddHandler dd.DropDownOpening, Sub() FillViews(dd.DropDownItems, SubItems, True)
             End If
             AddHandler v.Click, Sub() If SubItems.Count = 0 Then RaiseClick()
             Return v
         End Function
+
+        ''' <summary>
+        ''' Gives a bar a new view of this item once the item has gained or lost its drop-down, as
+        ''' when the designer sets SubItems after adding the item to the bar.
+        ''' </summary>
+        Private Sub ReplaceBarViews()
+            For Each v In Views.ToArray()
+                Dim bar = v.Owner
+                If bar Is Nothing OrElse TypeOf bar Is ToolStripDropDown OrElse (TypeOf v Is ToolStripDropDownButton) = HasDropDown Then Continue For
+                Dim index = bar.Items.IndexOf(v)
+                v.Dispose()
+                bar.Items.Insert(index, CreateView(False))
+            Next
+        End Sub
 
         Protected Overrides Sub UpdateView(v As ToolStripItem)
             MyBase.UpdateView(v)
