@@ -287,6 +287,8 @@ Public Class MainWindowTests
     <Fact>
     Public Sub RescanBranch_ShowsNewSizesUpToTheRootAndDropsADeletedFolder()
         OnWindow(Async Function(f, t)
+                     t.Write("Docs2/sub/s.bin", 1200)
+                     t.Write("Docs2/d.bin", 300)
                      Await f.Analyze(t.Root)
                      Await f.SelectFolder(t.P("Media/Photos"))
                      t.Write("Media/Photos/new.jpg", 10000)
@@ -301,6 +303,17 @@ Public Class MainWindowTests
                      Assert.NotNull(f.NodeOf(photos & Path.DirectorySeparatorChar & "2024"))
                      Assert.NotNull(f.NodeOf(t.P("Docs")))
                      Assert.NotNull(f.NodeOf(t.Root & "[Files]"))
+                     Await f.SelectFolder(t.Root)
+                     Await WaitUntil(Function() f.PieLabels.Any(Function(l) l.StartsWith("Media (")))
+                     Assert.Contains($"Media ({f.Size(TestTree.TrueSize(t.P("Media")))})", f.PieLabels)
+
+                     Await f.SelectFolder(t.P("Docs"))
+                     ClickStrip(GetF(Of ToolStrip)(f, "Bar1"), f.Item(Of ButtonItem)("biRescanBranch").Text)
+                     Await WaitUntil(Function() f.Item(Of ButtonItem)("biRescanBranch").Enabled)
+                     Await f.SelectFolder(t.P("Docs2/sub"))
+                     f.Tree.SelectedNode = f.NodeOf(t.P("Docs2"))
+                     Await WaitUntil(Function() f.PieLabels.Length = 2)
+                     Assert.Equal({$"[Files] ({f.Size(300)})", $"sub ({f.Size(1200)})"}, f.PieLabels.OrderBy(Function(l) l).ToArray())
 
                      f.Tree.SelectedNode = f.NodeOf(t.P("Deep"))
                      Directory.Delete(t.P("Deep"), True)

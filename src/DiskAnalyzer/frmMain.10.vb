@@ -58,8 +58,10 @@ Partial Public Class frmMain
 
         ' Serialize updates to covering nodes only
         SyncLock _currentAllNodes
-            ' Remove stale nodes covering this subtree
-            _currentAllNodes.RemoveAll(Function(n) n.FolderSpec.CleanPath.Contains(folderPath) Or
+            ' Remove stale nodes covering this subtree; the trailing separators keep a sibling
+            ' that shares the name's beginning, such as Docs2 beside Docs.
+            Dim branchPrefix = folderPath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            _currentAllNodes.RemoveAll(Function(n) (n.FolderSpec.CleanPath & Path.DirectorySeparatorChar).Contains(branchPrefix) Or
                                                    folderPath.Contains(n.FolderSpec.CleanPath))
             ' Add updated covering nodes
             _currentAllNodes.AddRange(allNodes)

@@ -189,7 +189,8 @@ Partial Public Class frmMain
         End While
 
         ' Labels are refreshed by walking tree parents, not paths; the root node's text has no " -
-        ' ", so UpdateNodeSizeLabel leaves it unchanged and it is relabelled below.
+        ' ", so UpdateNodeSizeLabel leaves it unchanged and it is relabelled below. Each ancestor's
+        ' cached pie points hold the branch's old size, so they are dropped too.
         Dim n = branchNode.Parent
         While n IsNot Nothing
             Dim nodePath = TryCast(n.Tag, String)
@@ -198,6 +199,9 @@ Partial Public Class frmMain
                 If _currentFolderSizes.TryGetValue(nodePath, sizeBytes) Then
                     UpdateNodeSizeLabel(n, sizeBytes)
                 End If
+                SyncLock pieChartPointCache
+                    pieChartPointCache.Remove(nodePath)
+                End SyncLock
             End If
             n = n.Parent
         End While
