@@ -98,8 +98,8 @@ Partial Public Class frmDiskSize
         _SizeDivisor = SizeDivisors.MBytes
         _SortType = SortTypes.NumericDesc
         _PieChart = New PieChart
-        ' The save folder is created only here at startup; Save in RefreshTreeData needs it to
-        ' exist.
+        ' The save folder is created here at startup and again when the saved results are removed;
+        ' Save in RefreshTreeData needs it to exist.
         If Not Directory.Exists(Application.StartupPath & "\DiskAnalyzerXML") Then
             Directory.CreateDirectory(Application.StartupPath & "\DiskAnalyzerXML")
         End If
@@ -171,6 +171,8 @@ Partial Public Class frmDiskSize
             Application.DoEvents()
         Else
             DotNetBarManager1.Bars("statusBar1").Items("LIStatus").Text = "Not found saved disk data, please click Analyze button to analyze disk."
+            ' The previous drive's scan is dropped, so it is neither shown nor saved for this drive.
+            _TreeXML = New System.Xml.XmlDocument
             Application.DoEvents()
         End If
     End Sub
@@ -184,9 +186,11 @@ Partial Public Class frmDiskSize
         Me.Cursor = Cursors.WaitCursor
         Try
             ' Mono's TreeView selects each next node while it clears, and AfterSelect would turn the
-            ' target into Directory, so the target is kept across the clear.
+            ' target into Directory, so the target is kept across the clear. It also keeps a selected
+            ' child node after the clear, which RefreshTreeData would take for a branch rescan.
             Dim target As RefreshTargets = _RegreshTarget
             tvDirectory.Nodes.Clear()
+            tvDirectory.SelectedNode = Nothing
             _RegreshTarget = target
             picChart.Image = Nothing
             picChart.Enabled = False
@@ -247,9 +251,9 @@ Partial Public Class frmDiskSize
         End If
 
         lngDirLen = Convert.ToInt64(xmlNode.Attributes("filesize").Value.ToString())
-        ' At the top level "[Files]" is always added, even at zero, because the tree always shows
-        ' that node there.
-        If lngDirLen > 0 Or sPath = "" Then
+        ' For the scanned top directory "[Files]" is always added, even at zero, because the tree
+        ' always shows that node at the top level.
+        If lngDirLen > 0 Or xmlNode.ParentNode.Name = "root" Then
             _PieChart.AddValue("[Files]", lngDirLen)
         End If
 
@@ -302,7 +306,8 @@ Partial Public Class frmDiskSize
             ' parent. The display re-sorts, so its new position among siblings does not matter.
             oXMLParent.RemoveChild(oXMLNode)
             Filesystem.DirectoryToXML(strPath, oXMLParent, DotNetBarManager1.Bars("statusBar1").Items("LIStatus"))
-            _TreeXML.Save(DriveToFilename(strDrive))
+            ' Only the drive's own scan is saved; a single-folder scan stays in memory, as below.
+            If _TreeXML.DocumentElement.FirstChild.Attributes("pathname").Value = strDrive Then _TreeXML.Save(DriveToFilename(strDrive))
             RefreshTreeDisplay(strPath)
         ElseIf _RegreshTarget = RefreshTargets.Drive Then
             Dim oXML As System.Xml.XmlDocument
@@ -643,10 +648,12 @@ Partial Public Class frmDiskSize
                                MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                 Try
                     Directory.Delete(Application.StartupPath & "\DiskAnalyzerXML", True)
+                    Directory.CreateDirectory(Application.StartupPath & "\DiskAnalyzerXML")
                     Application.DoEvents()
+                    MessageBox.Show("The saved data deleted!", "Finish", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Catch ex As Exception
+                    MessageBox.Show(ex.Message)
                 End Try
-                MessageBox.Show("The saved data deleted!", "Finish", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
             Exit Sub
         ElseIf sName = "BIExit" Then

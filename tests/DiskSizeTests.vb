@@ -102,6 +102,8 @@ Public Class DiskSizeTests
                     Assert.Equal(TestDrive, top.Attributes("pathname").Value)
                     Assert.True(CLng(top.Attributes("filesize").Value) >= 3072)
                     combo.SelectedItem = "/"
+                    Click(GetF(Of DotNetBarManager)(f, "DotNetBarManager1").GetItem("BI90"))
+                    Assert.Equal(0, Tree(f).Nodes.Count)
                     combo.SelectedItem = TestDrive
                     Assert.Equal("Saved disk data received completely.", Status(f))
 
@@ -109,7 +111,11 @@ Public Class DiskSizeTests
                     Dim texts = Tree(f).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text.Trim()).ToArray()
                     Assert.Equal({"0.00 MB [Files]", "0.18 MB Media", "0.01 MB Docs", "0.00 MB Deep", "0.00 MB Empty"}, texts.Select(Function(x) x.Replace(","c, "."c)).ToArray())
                     Assert.Equal(t.Root, Xml(f).DocumentElement.FirstChild.Attributes("pathname").Value)
-                    Assert.True(File.Exists(SavedFile(TestDrive)))
+                    Tree(f).SelectedNode = Tree(f).Nodes(1)
+                    GetF(Of ToolStripMenuItem)(f, "mnuRescanBranch").PerformClick()
+                    Dim saved As New XmlDocument()
+                    saved.Load(SavedFile(TestDrive))
+                    Assert.Equal(TestDrive, saved.DocumentElement.FirstChild.Attributes("pathname").Value)
                 End Using
                 Return Task.CompletedTask
             End Function)
@@ -142,6 +148,12 @@ Public Class DiskSizeTests
                     GetF(Of ToolStripMenuItem)(f, "mnuRescanBranch").PerformClick()
                     Dim photos = Xml(f).SelectSingleNode($"//folder[@pathname='{t.P("Media/Photos")}']")
                     Assert.Equal("90000", photos.Attributes("filesize").Value)
+
+                    AnalyzeFolder(f, t.P("Media"))
+                    Dim labels = GetF(Of List(Of String))(GetF(Of Global.DiskAnalyzer.SpaceCalc.PieChart)(f, "_PieChart"), "_labels")
+                    Dim video = PointOnSlice(f, labels.IndexOf("Video"))
+                    CallOn(f, "picChart_MouseDown", pic, New MouseEventArgs(MouseButtons.Left, 1, video.X, video.Y, 0))
+                    Assert.Equal(t.P("Media/Video"), tree.SelectedNode.Tag)
                 End Using
             End Function)
     End Sub
@@ -159,11 +171,16 @@ Public Class DiskSizeTests
                     Assert.Equal({"Deep", "Docs", "Empty", "Media"}, Tree(f).Nodes.Cast(Of TreeNode)().Skip(1).Select(Function(n) n.Text.Split(" "c).Last()).ToArray())
                     Assert.Equal({"BIAZ"}, {"BIAZ", "BIZA", "BI09", "BI90"}.Where(Function(n) DirectCast(manager.GetItem(n), ButtonItem).Checked).ToArray())
 
+                    File.WriteAllText(SavedFile(TestDrive), "<root/>")
                     Using answer As New MessageBoxAnswerer("Yes")
                         Click(manager.GetItem("BIRemoveXML"))
                         Assert.Equal(2, answer.Answered)
                     End Using
-                    Assert.False(Directory.Exists(Path.Combine(Application.StartupPath, "DiskAnalyzerXML")))
+                    Assert.False(File.Exists(SavedFile(TestDrive)))
+                    GetF(Of ComboBox)(f, "cboDrives").SelectedItem = TestDrive
+                    GetF(Of Button)(f, "btnRescan").PerformClick()
+                    Assert.NotEqual(0, Tree(f).Nodes.Count)
+                    Assert.True(File.Exists(SavedFile(TestDrive)))
 
                     Dim pic = GetF(Of PictureBox)(f, "picChart")
                     f.WindowState = FormWindowState.Normal
