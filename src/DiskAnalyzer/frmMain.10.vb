@@ -59,10 +59,11 @@ Partial Public Class frmMain
         ' Serialize updates to covering nodes only
         SyncLock _currentAllNodes
             ' Remove stale nodes covering this subtree; the trailing separators keep a sibling
-            ' that shares the name's beginning, such as Docs2 beside Docs.
+            ' that shares the name's beginning, such as Docs2 beside Docs. The folders above it
+            ' stay, since allNodes holds only the folder and what is below it.
             Dim branchPrefix = folderPath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             _currentAllNodes.RemoveAll(Function(n) (n.FolderSpec.CleanPath & Path.DirectorySeparatorChar).Contains(branchPrefix) Or
-                                                   folderPath.Contains(n.FolderSpec.CleanPath))
+                                                   folderPath.Equals(n.FolderSpec.CleanPath))
             ' Add updated covering nodes
             _currentAllNodes.AddRange(allNodes)
             ' Take a copy for use outside the lock

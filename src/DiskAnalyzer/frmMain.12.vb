@@ -151,7 +151,6 @@ Partial Public Class frmMain
                     ' Scan canceled: exit silently
                 Catch ex As Exception
                     MessageBox.Show(ex.Message)
-                    Throw
                 End Try
             End If
         End If

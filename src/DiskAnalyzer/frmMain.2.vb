@@ -672,10 +672,10 @@ Partial Public Class frmMain
             Dim sortedChildren As IEnumerable(Of Node)
 
             If sortBy = "Name" Then
-                ' Sort by name (based on text after the last "-")
+                ' Sort by name (based on text after the first "-", so names may hold a "-")
                 sortedChildren = If(ascending, _
-                    children.OrderBy(Function(n) n.Text.Split("-"c).Last().Trim()), _
-                    children.OrderByDescending(Function(n) n.Text.Split("-"c).Last().Trim()))
+                    children.OrderBy(Function(n) n.Text.Split({"-"c}, 2).Last().Trim()), _
+                    children.OrderByDescending(Function(n) n.Text.Split({"-"c}, 2).Last().Trim()))
 
             ElseIf sortBy = "Size" Then
                 For Each child As Node In children

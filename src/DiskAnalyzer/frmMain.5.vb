@@ -21,7 +21,7 @@ Partial Public Class frmMain
         Dim parentPath As String = tag.Substring(0, tag.Length - "[Files]".Length)
         '---Group the direct-child files by lower-cased extension and sum sizes---
         Dim byExtension = _currentAllNodes.
-            Where(Function(f) String.Equals(f.ParentName, parentPath, StringComparison.OrdinalIgnoreCase)).
+            Where(Function(f) String.Equals(f.ParentName, parentPath, StringComparison.OrdinalIgnoreCase) AndAlso Not f.Attributes.HasFlag(FileAttributes.Directory) AndAlso Not IsNtfsMetadataFile(f)).
             GroupBy(Function(f) If(String.IsNullOrEmpty(System.IO.Path.GetExtension(f.FullName)), "(no ext)", System.IO.Path.GetExtension(f.FullName).ToLowerInvariant())).
             [Select](Function(g) New With {.Extension = g.Key, .Size = g.Aggregate(0L, Function(acc, f) AddFileSizeCapped(acc, f.Size))}).
             Where(Function(x) x.Size > 0).

@@ -8,11 +8,7 @@ Namespace WMPCL
     Public Class VolumeFilesystemScanner
 
         Public Class FolderSpec
-            ''' <summary>
-            ''' The node's full path in the long-path form "\\?\path": it contains the path of every
-            ''' folder above the node, while no folder's path contains it, so a substring test picks a
-            ''' branch without its ancestors.
-            ''' </summary>
+            ''' <summary>The node's full path, in the same form as the folder paths the program passes in.</summary>
             Public Property CleanPath As String
         End Class
 
@@ -103,7 +99,7 @@ Namespace WMPCL
                 .ParentName = Path.GetDirectoryName(fullName),
                 .Size = If(file Is Nothing OrElse info.Attributes.HasFlag(FileAttributes.ReparsePoint), 0UL, CULng(file.Length)),
                 .Attributes = info.Attributes}
-            node.FolderSpec.CleanPath = "\\?\" & fullName
+            node.FolderSpec.CleanPath = fullName
             Return node
         End Function
     End Class
