@@ -47,7 +47,7 @@ Partial Public Class frmDiskSize
             End Select
         End Function
     End Structure
-    Private _RegreshTarget As RefreshTargets
+    Private _RefreshTarget As RefreshTargets
     Private _SizeDivisor As SizeDivisors
     Private _SortType As SortTypes
     Private _TreeXML As System.Xml.XmlDocument
@@ -94,7 +94,7 @@ Partial Public Class frmDiskSize
         End Try
 
         _TreeXML = New System.Xml.XmlDocument
-        _RegreshTarget = RefreshTargets.Drive
+        _RefreshTarget = RefreshTargets.Drive
         _SizeDivisor = SizeDivisors.MBytes
         _SortType = SortTypes.NumericDesc
         _PieChart = New PieChart
@@ -105,7 +105,7 @@ Partial Public Class frmDiskSize
         End If
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmDiskSize_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             'load the available drives to the dropdown list
             Filesystem.GetDrives(Me.cboDrives)
@@ -178,7 +178,7 @@ Partial Public Class frmDiskSize
     End Sub
 
     Private Sub btnRescan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRescan.Click
-        _RegreshTarget = RefreshTargets.Drive
+        _RefreshTarget = RefreshTargets.Drive
         StartScan()
     End Sub
 
@@ -188,10 +188,10 @@ Partial Public Class frmDiskSize
             ' Mono's TreeView selects each next node while it clears, and AfterSelect would turn the
             ' target into Directory, so the target is kept across the clear. It also keeps a selected
             ' child node after the clear, which RefreshTreeData would take for a branch rescan.
-            Dim target As RefreshTargets = _RegreshTarget
+            Dim target As RefreshTargets = _RefreshTarget
             tvDirectory.Nodes.Clear()
             tvDirectory.SelectedNode = Nothing
-            _RegreshTarget = target
+            _RefreshTarget = target
             picChart.Image = Nothing
             picChart.Enabled = False
             ' The stored TreeNode no longer exists once the tree is cleared.
@@ -199,7 +199,7 @@ Partial Public Class frmDiskSize
             RefreshTreeData()
             ' Only a drive scan is saved, so only it reports a saved result. This is read before the
             ' selection below, whose AfterSelect sets the target to Directory.
-            If _RegreshTarget = RefreshTargets.Drive Then
+            If _RefreshTarget = RefreshTargets.Drive Then
                 DotNetBarManager1.Bars("statusBar1").Items("LIStatus").Text = cboDrives.Text & " analyzed completely and the result saved!"
 
             End If
@@ -214,7 +214,7 @@ Partial Public Class frmDiskSize
         If FolderBrowserDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Try
                 SelectDirectory = FolderBrowserDialog1.SelectedPath
-                _RegreshTarget = RefreshTargets.SingleDirectory
+                _RefreshTarget = RefreshTargets.SingleDirectory
                 StartScan()
             Catch ex As Exception
             End Try
@@ -222,7 +222,7 @@ Partial Public Class frmDiskSize
     End Sub
 
     Private Sub tvDirectory_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvDirectory.AfterSelect
-        _RegreshTarget = RefreshTargets.Directory
+        _RefreshTarget = RefreshTargets.Directory
         PanelEx2.Text = tvDirectory.SelectedNode.Tag
         DrawPieChart(tvDirectory.SelectedNode.Tag)
     End Sub
@@ -240,14 +240,14 @@ Partial Public Class frmDiskSize
     ''' </summary>
     Private Sub SetPiechartValues(ByVal sPath As String)
         Dim xmlNode As System.Xml.XmlNode = FindNode(sPath)
-        Dim myOtherXMLList As ArrayList = SortChildren(xmlNode)
+        Dim childXMLList As ArrayList = SortChildren(xmlNode)
         Dim lngDirLen As Long = 0
         lngDirLen = 0
 
         ' FindNode("") returns the root element, so step down to the scanned top directory.
         If sPath = "" Then
             xmlNode = xmlNode.ChildNodes(0) 'get the content, root node is useless
-            myOtherXMLList = SortChildren(xmlNode)
+            childXMLList = SortChildren(xmlNode)
         End If
 
         lngDirLen = Convert.ToInt64(xmlNode.Attributes("filesize").Value.ToString())
@@ -257,12 +257,12 @@ Partial Public Class frmDiskSize
             _PieChart.AddValue("[Files]", lngDirLen)
         End If
 
-        Dim myOtherXMLSort As XMLSort
+        Dim childXMLSort As XMLSort
         Dim oXML As System.Xml.XmlNode
-        For Each clsChildXML As Object In myOtherXMLList
-            myOtherXMLSort = clsChildXML
-            oXML = myOtherXMLSort.oXML
-            _PieChart.AddValue(myOtherXMLSort.Text, myOtherXMLSort.TotalSize)
+        For Each clsChildXML As Object In childXMLList
+            childXMLSort = clsChildXML
+            oXML = childXMLSort.oXML
+            _PieChart.AddValue(childXMLSort.Text, childXMLSort.TotalSize)
         Next
     End Sub
 
@@ -288,9 +288,9 @@ Partial Public Class frmDiskSize
     Private Sub RefreshTreeData()
         Dim strDrive As String = cboDrives.Text
         If Not (tvDirectory.SelectedNode Is Nothing) Then
-            _RegreshTarget = RefreshTargets.Directory
+            _RefreshTarget = RefreshTargets.Directory
         End If
-        If _RegreshTarget = RefreshTargets.Directory Then
+        If _RefreshTarget = RefreshTargets.Directory Then
             Dim oXMLNode As System.Xml.XmlNode
             Dim oXMLParent As System.Xml.XmlNode
             Dim strPath As String
@@ -309,7 +309,7 @@ Partial Public Class frmDiskSize
             ' Only the drive's own scan is saved; a single-folder scan stays in memory, as below.
             If _TreeXML.DocumentElement.FirstChild.Attributes("pathname").Value = strDrive Then _TreeXML.Save(DriveToFilename(strDrive))
             RefreshTreeDisplay(strPath)
-        ElseIf _RegreshTarget = RefreshTargets.Drive Then
+        ElseIf _RefreshTarget = RefreshTargets.Drive Then
             Dim oXML As System.Xml.XmlDocument
             Dim oXMLNode As System.Xml.XmlNode
             oXML = New System.Xml.XmlDocument
@@ -373,26 +373,26 @@ Partial Public Class frmDiskSize
     ''' after the last backslash.
     ''' </summary>
     Private Function SortChildren(ByVal oXMLNode As System.Xml.XmlNode) As ArrayList
-        Dim myOtherXMLList As ArrayList = New ArrayList
+        Dim childXMLList As ArrayList = New ArrayList
         Dim lngTheseFiles As Long = 0
         lngTheseFiles = 0
         Dim lngChildDirLen As Long
-        Dim myOtherXMLSort As XMLSort
+        Dim childXMLSort As XMLSort
         Dim astrPath As System.Array
         For Each oChildXML As System.Xml.XmlNode In oXMLNode.ChildNodes
             astrPath = oChildXML.Attributes("pathname").Value.ToString().Split(System.IO.Path.DirectorySeparatorChar)
             lngTheseFiles = Convert.ToInt64(oChildXML.Attributes("filesize").Value)
             lngChildDirLen = Convert.ToInt64(oChildXML.Attributes("subdirsize").Value) + lngTheseFiles
-            myOtherXMLSort.SortType = _SortType
-            myOtherXMLSort.TotalSize = lngChildDirLen
-            myOtherXMLSort.Text = astrPath(astrPath.Length - 1)
-            myOtherXMLSort.oXML = oChildXML
+            childXMLSort.SortType = _SortType
+            childXMLSort.TotalSize = lngChildDirLen
+            childXMLSort.Text = astrPath(astrPath.Length - 1)
+            childXMLSort.oXML = oChildXML
             ' XMLSort is a structure, so each Add boxes a copy and reusing the variable across
             ' iterations is fine.
-            myOtherXMLList.Add(myOtherXMLSort)
+            childXMLList.Add(childXMLSort)
         Next
-        myOtherXMLList.Sort()
-        Return myOtherXMLList
+        childXMLList.Sort()
+        Return childXMLList
     End Function
 
     Private Sub AddTreeViewChildNodes(ByVal parent_nodes As TreeNodeCollection, ByVal xml_node As System.Xml.XmlNode, ByVal ExpandedPath As String)
@@ -430,15 +430,15 @@ Partial Public Class frmDiskSize
                 nodTreeNode.Tag = xml_node.Attributes("pathname").Value
             End If
 
-            Dim myOtherXMLList As ArrayList = SortChildren(xml_node)
-            Dim myOtherXMLSort As XMLSort
+            Dim childXMLList As ArrayList = SortChildren(xml_node)
+            Dim childXMLSort As XMLSort
             Dim oXML As System.Xml.XmlNode
-            For Each clsChildXML As Object In myOtherXMLList
-                myOtherXMLSort = clsChildXML
-                oXML = myOtherXMLSort.oXML
-                lngChildDirLen = myOtherXMLSort.TotalSize / _SizeDivisor
+            For Each clsChildXML As Object In childXMLList
+                childXMLSort = clsChildXML
+                oXML = childXMLSort.oXML
+                lngChildDirLen = childXMLSort.TotalSize / _SizeDivisor
                 sDirLen = lngChildDirLen.ToString(strSize).PadLeft(8, " ")
-                sDirLen = sDirLen & " " & sSizeFormat & " " & myOtherXMLSort.Text
+                sDirLen = sDirLen & " " & sSizeFormat & " " & childXMLSort.Text
                 nodTreeNode = parent_nodes.Add(sDirLen)
                 nodTreeNode.ImageIndex = 1
                 nodTreeNode.SelectedImageIndex = 2
@@ -592,22 +592,22 @@ Partial Public Class frmDiskSize
         End If
         Dim sName As String = sender.Name.ToString
         If sName = "BIByte" Then
-            DecheckBI()
+            UncheckUnitItems()
             CType(DotNetBarManager1.GetItem("BIByte"), DevComponents.DotNetBar.ButtonItem).Checked = True
             CType(DotNetBarManager1.GetItem("BIShowType"), DevComponents.DotNetBar.ButtonItem).Text = "Display in Bytes"
             _SizeDivisor = SizeDivisors.Bytes
         ElseIf sName = "BIKB" Then
-            DecheckBI()
+            UncheckUnitItems()
             CType(DotNetBarManager1.GetItem("BIKB"), DevComponents.DotNetBar.ButtonItem).Checked = True
             CType(DotNetBarManager1.GetItem("BIShowType"), DevComponents.DotNetBar.ButtonItem).Text = "Display in K Bytes"
             _SizeDivisor = SizeDivisors.KBytes
         ElseIf sName = "BIMB" Then
-            DecheckBI()
+            UncheckUnitItems()
             CType(DotNetBarManager1.GetItem("BIMB"), DevComponents.DotNetBar.ButtonItem).Checked = True
             CType(DotNetBarManager1.GetItem("BIShowType"), DevComponents.DotNetBar.ButtonItem).Text = "Display in M Bytes"
             _SizeDivisor = SizeDivisors.MBytes
         ElseIf sName = "BIGB" Then
-            DecheckBI()
+            UncheckUnitItems()
             CType(DotNetBarManager1.GetItem("BIGB"), DevComponents.DotNetBar.ButtonItem).Checked = True
             CType(DotNetBarManager1.GetItem("BIShowType"), DevComponents.DotNetBar.ButtonItem).Text = "Display in G Bytes"
             _SizeDivisor = SizeDivisors.GBytes
@@ -668,7 +668,7 @@ Partial Public Class frmDiskSize
         End Try
     End Sub
 
-    Private Sub DecheckBI()
+    Private Sub UncheckUnitItems()
         CType(DotNetBarManager1.GetItem("BIByte"), DevComponents.DotNetBar.ButtonItem).Checked = False
         CType(DotNetBarManager1.GetItem("BIKB"), DevComponents.DotNetBar.ButtonItem).Checked = False
         CType(DotNetBarManager1.GetItem("BIMB"), DevComponents.DotNetBar.ButtonItem).Checked = False

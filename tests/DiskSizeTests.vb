@@ -21,7 +21,7 @@ Friend Module DiskSizeWindow
         GetType(Form).GetConstructor(Type.EmptyTypes).Invoke(f, Nothing)
         CallOn(f, "InitializeComponent")
         SetF(f, "_TreeXML", New XmlDocument())
-        SetF(f, "_RegreshTarget", EnumValue("RefreshTargets", 1))
+        SetF(f, "_RefreshTarget", EnumValue("RefreshTargets", 1))
         SetF(f, "_SizeDivisor", EnumValue("SizeDivisors", 1024 * 1024))
         SetF(f, "_SortType", EnumValue("SortTypes", 4))
         SetF(f, "_PieChart", New Global.DiskAnalyzer.SpaceCalc.PieChart())
@@ -33,7 +33,7 @@ Friend Module DiskSizeWindow
     Public Function OpenOn(folder As String) As DiskSize
         Dim f = Create()
         f.Show()
-        CallOn(f, "Form1_Load", f, EventArgs.Empty)
+        CallOn(f, "frmDiskSize_Load", f, EventArgs.Empty)
         If folder IsNot Nothing Then AnalyzeFolder(f, folder)
         Return f
     End Function
@@ -41,7 +41,7 @@ Friend Module DiskSizeWindow
     ''' <summary>What Analyze Folder does after its folder dialog.</summary>
     Public Sub AnalyzeFolder(f As DiskSize, folder As String)
         SetF(f, "SelectDirectory", folder)
-        SetF(f, "_RegreshTarget", EnumValue("RefreshTargets", 3))
+        SetF(f, "_RefreshTarget", EnumValue("RefreshTargets", 3))
         CallOn(f, "StartScan")
     End Sub
 

@@ -9,7 +9,7 @@ Namespace DiskAnalyzer
     Partial Public Class frmMain
         Inherits System.Windows.Forms.Form
 
-        ' RefreshFilesPie: runs GetFilesPie on a background task, updates UI on completion.
+        ' RefreshFilesPie: runs ComputeFilesPie on a background task, updates UI on completion.
         Private Async Function RefreshFilesPieAsync(filesNode As DevComponents.AdvTree.Node) As Task
             ' RefreshPieAsync shares _pieCts, so a refresh of either kind cancels any pending
             ' refresh of the other.
@@ -19,7 +19,7 @@ Namespace DiskAnalyzer
 
             Try
                 ct.ThrowIfCancellationRequested()
-                ' The token only stops the task from starting. GetFilesPie does not see it, so the
+                ' The token only stops the task from starting. ComputeFilesPie does not see it, so the
                 ' check below throws away results from a refresh that a newer call has since
                 ' replaced.
                 Dim values = Await Task.Run(Function() ComputeFilesPie(filesNode), ct)
@@ -41,19 +41,19 @@ Namespace DiskAnalyzer
             End Try
         End Function
 
-        ' RefreshPie: waits briefly, then runs GetTreePie on a background task and updates the UI.
+        ' RefreshPie: waits briefly, then runs ComputePieChartPoints on a background task and updates the UI.
         Private Async Function RefreshPieAsync(node As DevComponents.AdvTree.Node) As Task
             _pieCts?.Cancel()
             _pieCts = New CancellationTokenSource()
             Dim ct = _pieCts.Token
 
             ' Debounce: when calls come within 120 ms of each other, only the last one reaches
-            ' GetTreePie. A cancel during the delay ends this task as cancelled instead of
+            ' ComputePieChartPoints. A cancel during the delay ends this task as cancelled instead of
             ' reaching the Return below.
             Await Task.Delay(120, ct)
             If ct.IsCancellationRequested Then Return
 
-            ' No exception handling here, so errors from GetTreePie reach the caller.
+            ' No exception handling here, so errors from ComputePieChartPoints reach the caller.
             Dim values = Await Task.Run(Function() ComputePieChartPoints(node, TryCast(node.Tag, String)), ct)
             If ct.IsCancellationRequested Then Return
 

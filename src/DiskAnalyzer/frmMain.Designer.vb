@@ -73,7 +73,7 @@ Partial Public Class frmMain
         Me.liStatus = New DevComponents.DotNetBar.LabelItem
         Me.Bar1 = New DevComponents.DotNetBar.Bar
         Me.biAnalyzeDrives = New DevComponents.DotNetBar.ButtonItem
-        Me.biAnylyzeFolder = New DevComponents.DotNetBar.ButtonItem
+        Me.biAnalyzeFolder = New DevComponents.DotNetBar.ButtonItem
         Me.biRescanBranch = New DevComponents.DotNetBar.ButtonItem
         Me.biOpenFolder = New DevComponents.DotNetBar.ButtonItem
         Me.biExploreFolder = New DevComponents.DotNetBar.ButtonItem
@@ -131,7 +131,7 @@ Partial Public Class frmMain
         Me.Bar1.Dock = System.Windows.Forms.DockStyle.Top
         Me.Bar1.Font = New System.Drawing.Font("Segoe UI", 9.0!)
         Me.Bar1.IsMaximized = False
-        Me.Bar1.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.biAnalyzeDrives, Me.biAnylyzeFolder, Me.biRescanBranch, Me.biOpenFolder, Me.biExploreFolder, Me.biUnit, Me.biExport, Me.biClose})
+        Me.Bar1.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.biAnalyzeDrives, Me.biAnalyzeFolder, Me.biRescanBranch, Me.biOpenFolder, Me.biExploreFolder, Me.biUnit, Me.biExport, Me.biClose})
         Me.Bar1.Location = New System.Drawing.Point(0, 0)
         Me.Bar1.Margin = New System.Windows.Forms.Padding(3, 4, 3, 4)
         Me.Bar1.Name = "Bar1"
@@ -152,14 +152,14 @@ Partial Public Class frmMain
         Me.biAnalyzeDrives.SymbolSet = DevComponents.DotNetBar.eSymbolSet.Material
         Me.biAnalyzeDrives.Text = "Analyze Drives"
         '
-        'biAnylyzeFolder
+        'biAnalyzeFolder
         '
-        Me.biAnylyzeFolder.ButtonStyle = DevComponents.DotNetBar.eButtonStyle.ImageAndText
-        Me.biAnylyzeFolder.ImagePosition = DevComponents.DotNetBar.eImagePosition.Top
-        Me.biAnylyzeFolder.Name = "biAnylyzeFolder"
-        Me.biAnylyzeFolder.Symbol = "59552"
-        Me.biAnylyzeFolder.SymbolSet = DevComponents.DotNetBar.eSymbolSet.Material
-        Me.biAnylyzeFolder.Text = "Analyze Folder"
+        Me.biAnalyzeFolder.ButtonStyle = DevComponents.DotNetBar.eButtonStyle.ImageAndText
+        Me.biAnalyzeFolder.ImagePosition = DevComponents.DotNetBar.eImagePosition.Top
+        Me.biAnalyzeFolder.Name = "biAnalyzeFolder"
+        Me.biAnalyzeFolder.Symbol = "59552"
+        Me.biAnalyzeFolder.SymbolSet = DevComponents.DotNetBar.eSymbolSet.Material
+        Me.biAnalyzeFolder.Text = "Analyze Folder"
         '
         'biRescanBranch
         '

@@ -119,7 +119,7 @@ Partial Public Class frmMain
 	''' </summary>
 	Private Function ComputeAllFolderSizes(ByVal allNodes As List(Of VolumeFilesystemScanner.VolumeNode), ByVal rootPath As String) As Dictionary(Of String, Long)
 		Dim dirSizeMap As New Dictionary(Of String, Long)(StringComparer.OrdinalIgnoreCase)
-		Dim filesByParentDir As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
+		Dim childDirsByParentDir As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
 
 		' Seed the root so it has an entry even when it holds no files directly.
 		dirSizeMap(rootPath) = 0
@@ -134,19 +134,18 @@ Partial Public Class frmMain
 			dirSizeMap(dir) = AddFileSizeCapped(size, vn.Size)
 		Next
 
-		Dim filelist As List(Of String) = Nothing
-		' Despite its name, this map holds parent path → child directory paths, which is what the
-		' bubbling pass needs.
+		Dim childDirs As List(Of String) = Nothing
+		' This map holds parent path → child directory paths, which is what the bubbling pass needs.
 		For Each vn As VolumeFilesystemScanner.VolumeNode In allNodes.Where(Function(n) n.Attributes.HasFlag(FileAttributes.Directory))
 			Dim parentDir As String = Path.GetDirectoryName(vn.FullName)
 			' A root path has no parent, or is its own parent, so it is not listed as anyone's
 			' child.
 			If parentDir Is Nothing OrElse parentDir.Equals(vn.FullName, StringComparison.OrdinalIgnoreCase) Then Continue For
-			If Not filesByParentDir.TryGetValue(parentDir, filelist) Then
-				filelist = New List(Of String)()
-				filesByParentDir(parentDir) = filelist
+			If Not childDirsByParentDir.TryGetValue(parentDir, childDirs) Then
+				childDirs = New List(Of String)()
+				childDirsByParentDir(parentDir) = childDirs
 			End If
-			filelist.Add(vn.FullName)
+			childDirs.Add(vn.FullName)
 		Next
 
 		' Only strict descendants of rootPath are kept, sorted deepest first so each child's total
@@ -166,9 +165,9 @@ Partial Public Class frmMain
 			' TryGetValue resets total to 0 when the directory has no direct files, so nothing
 			' carries over from the previous iteration.
 			dirSizeMap.TryGetValue(subDirPath, total)
-			If filesByParentDir.TryGetValue(subDirPath, subDirList) Then
-				For Each file As String In subDirList
-					If dirSizeMap.TryGetValue(file, descendantsTotal) Then
+			If childDirsByParentDir.TryGetValue(subDirPath, subDirList) Then
+				For Each childDir As String In subDirList
+					If dirSizeMap.TryGetValue(childDir, descendantsTotal) Then
 						total = AddLongCapped(total, descendantsTotal)
 					End If
 				Next
@@ -179,10 +178,10 @@ Partial Public Class frmMain
 		Dim rootTotal As Long = 0
 		dirSizeMap.TryGetValue(rootPath, rootTotal)
 		Dim rootChildren As List(Of String) = Nothing
-		If filesByParentDir.TryGetValue(rootPath, rootChildren) Then
-			For Each file As String In rootChildren
+		If childDirsByParentDir.TryGetValue(rootPath, rootChildren) Then
+			For Each childDir As String In rootChildren
 				Dim descendantsTotal2 As Long = 0
-				If dirSizeMap.TryGetValue(file, descendantsTotal2) Then
+				If dirSizeMap.TryGetValue(childDir, descendantsTotal2) Then
 					rootTotal = AddLongCapped(rootTotal, descendantsTotal2)
 				End If
 			Next

@@ -129,18 +129,18 @@ Partial Public Class frmMain
                 ' After rescanning from a Files entry, selection moves back to the rebuilt Files
                 ' child when one is still attached.
                 If nodeIsFilesSelection Then
-                    Dim firstChildFolder As Node = Nothing
+                    Dim filesChildNode As Node = Nothing
                     Dim enumerable = targetNode.Nodes.OfType(Of Node)()
 
                     For Each n As Node In enumerable
                         If IsFilesNode(n) Then
-                            firstChildFolder = n
+                            filesChildNode = n
                             Exit For
                         End If
                     Next
 
-                    If firstChildFolder IsNot Nothing AndAlso Not firstChildFolder.TreeControl Is Nothing Then
-                        nodeToSelect = firstChildFolder
+                    If filesChildNode IsNot Nothing AndAlso Not filesChildNode.TreeControl Is Nothing Then
+                        nodeToSelect = filesChildNode
                     End If
                 End If
 

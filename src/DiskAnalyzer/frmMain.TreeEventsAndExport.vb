@@ -21,7 +21,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Handles the dialog to select the folder, calls the analyzer method and updates the GUI.
     ''' </summary>
-    Private Async Sub btnxAnalyzeFolder_Click(sender As Object, e As EventArgs) Handles biAnylyzeFolder.Click
+    Private Async Sub biAnalyzeFolder_Click(sender As Object, e As EventArgs) Handles biAnalyzeFolder.Click
         Using fbdFolder As New FolderBrowserDialog()
             If fbdFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 Await AnalyzeFolderPathAsync(fbdFolder.SelectedPath)

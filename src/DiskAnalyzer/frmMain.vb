@@ -132,7 +132,7 @@ Partial Public Class frmMain
     Friend WithEvents btnxFolderUp As DevComponents.DotNetBar.ButtonX
     Private pnlChart As System.Windows.Forms.Panel
     Friend WithEvents biAnalyzeDrives As DevComponents.DotNetBar.ButtonItem
-    Friend WithEvents biAnylyzeFolder As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents biAnalyzeFolder As DevComponents.DotNetBar.ButtonItem
     Friend WithEvents biOpenFolder As DevComponents.DotNetBar.ButtonItem
     Friend WithEvents biExploreFolder As DevComponents.DotNetBar.ButtonItem
     Friend WithEvents biRescanBranch As DevComponents.DotNetBar.ButtonItem
@@ -315,7 +315,7 @@ Partial Public Class frmMain
 
         ' The shell entry takes its name from the button text. MultiLanguage runs earlier in Load,
         ' so the entry gets the translated label.
-        menuAnalyzeFolderFriendlyName = biAnylyzeFolder.Text
+        menuAnalyzeFolderFriendlyName = biAnalyzeFolder.Text
 
         '========== Install the Shell Context Menu ==========================
         'It comes with handle to HKCR registry trees hence need to run as administrator
@@ -327,7 +327,7 @@ Partial Public Class frmMain
         If Not _initFinished Then Exit Sub
 
         'Add or Remove the context menu
-        menuAnalyzeFolderFriendlyName = biAnylyzeFolder.Text
+        menuAnalyzeFolderFriendlyName = biAnalyzeFolder.Text
         ShellContextMenu.CreateReceiveFileCM("Directory", menuAnalyzeFolderName, menuAnalyzeFolderFriendlyName, Application.ExecutablePath, EnumShellType.AnalyzeFolder.ToString, True, ShellContextMenu.EnumItemPosition.Top, Application.ExecutablePath, "0", "400", True, True) = cbiAddToCM.Checked
 
         'Show toast notification to inform the user that the context menu has been added or removed
@@ -345,7 +345,7 @@ Partial Public Class frmMain
             'and will implement the multi language features
 
             WMPCL.MultiLanguage.ComponentUpdateLangText(biAnalyzeDrives, 62)
-            WMPCL.MultiLanguage.ComponentUpdateLangText(biAnylyzeFolder, 59)
+            WMPCL.MultiLanguage.ComponentUpdateLangText(biAnalyzeFolder, 59)
             WMPCL.MultiLanguage.ComponentUpdateLangText(biRescanBranch, 2846)
             WMPCL.MultiLanguage.ComponentUpdateLangText(biOpenFolder, 183)
             WMPCL.MultiLanguage.ComponentUpdateLangText(biExploreFolder, 2845)
@@ -419,8 +419,8 @@ Partial Public Class frmMain
         Dim arrButton() As ButtonItem = {biOpenFolder, biExploreFolder, biRescanBranch}
         ' The tree context menu is built from the same button items as the toolbar, so enabling or
         ' disabling a button also affects its context menu entry.
-        Dim cls As New CreateDevContextMenu(atDirectory, Bar1, Nothing, arrButton)
-        cls.ContextMenuForAdvTreeNode()
+        Dim nodeContextMenu As New CreateDevContextMenu(atDirectory, Bar1, Nothing, arrButton)
+        nodeContextMenu.ContextMenuForAdvTreeNode()
         UpdateContextButtonsEnabled()
         UpdateExportButtonState()
 
