@@ -250,7 +250,7 @@ Partial Public Class frmDiskSize
             childXMLList = SortChildren(xmlNode)
         End If
 
-        lngDirLen = Convert.ToInt64(xmlNode.Attributes("filesize").Value.ToString())
+        lngDirLen = Convert.ToInt64(xmlNode.Attributes("filesize").Value)
         ' For the scanned top directory "[Files]" is always added, even at zero, because the tree
         ' always shows that node at the top level.
         If lngDirLen > 0 Or xmlNode.ParentNode.Name = "root" Then
@@ -258,10 +258,8 @@ Partial Public Class frmDiskSize
         End If
 
         Dim childXMLSort As XMLSort
-        Dim oXML As System.Xml.XmlNode
         For Each clsChildXML As Object In childXMLList
             childXMLSort = clsChildXML
-            oXML = childXMLSort.oXML
             _PieChart.AddValue(childXMLSort.Text, childXMLSort.TotalSize)
         Next
     End Sub
@@ -380,7 +378,7 @@ Partial Public Class frmDiskSize
         Dim childXMLSort As XMLSort
         Dim astrPath As System.Array
         For Each oChildXML As System.Xml.XmlNode In oXMLNode.ChildNodes
-            astrPath = oChildXML.Attributes("pathname").Value.ToString().Split(System.IO.Path.DirectorySeparatorChar)
+            astrPath = oChildXML.Attributes("pathname").Value.Split(System.IO.Path.DirectorySeparatorChar)
             lngTheseFiles = Convert.ToInt64(oChildXML.Attributes("filesize").Value)
             lngChildDirLen = Convert.ToInt64(oChildXML.Attributes("subdirsize").Value) + lngTheseFiles
             childXMLSort.SortType = _SortType

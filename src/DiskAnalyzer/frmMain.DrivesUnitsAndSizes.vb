@@ -417,11 +417,6 @@ Partial Public Class frmMain
             SetControlStatus()
             Return
         End If
-        Dim total = d.TotalSize
-        Dim free = d.TotalFreeSpace
-        Dim totalGB = (total / 1073741824.0).ToString("0.0")
-        Dim freeGB = (free / 1073741824.0).ToString("0.0")
-        Dim freePercent = CDbl(free) / CDbl(total) * 100.0
         SetControlStatus()
     End Sub
 

@@ -276,14 +276,13 @@ Partial Public Class frmMain
 			.ContextMenu = Nothing
 		}
 
-		Dim thisNode = rootNode
 		Dim children = BuildChildrenNodes(allNodes, folderSizes, rootPath, depth + 1, token)
 
 		For Each c In children.OrderByDescending(Function(n) GetSizeFromText(n.Text))
-			thisNode.Nodes.Add(c)
+			rootNode.Nodes.Add(c)
 		Next
 
-		Return thisNode
+		Return rootNode
 	End Function
 
 	''' <summary>
@@ -596,7 +595,7 @@ Partial Public Class frmMain
 		' An early return leaves any earlier entry for this node unchanged.
 		If totalDenominatorBytes <= 0 OrElse size <= 0 Then Return
 		' For example, 5 GB of a 20 GB total gives 0.25.
-		Dim pct As Single = CSng(CDbl(size) / CDbl(totalDenominatorBytes))
+		Dim pct As Single = CSng(size / totalDenominatorBytes)
 		If pct < 0 Then pct = 0
 		If pct > 1 Then pct = 1
 		SyncLock _nodePercentLock

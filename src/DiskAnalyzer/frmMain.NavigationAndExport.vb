@@ -46,8 +46,7 @@ Partial Public Class frmMain
     '---the [Files] pseudo-node of that path.---
     Private Function ResolveEffectivePath(node As Node, Optional pieTag As String = Nothing, Optional forNavigation As Boolean = False) As String
         ' A pie Tag, when given, takes priority over the node's own Tag.
-        Dim effectiveTag As String = If(pieTag, TryCast(node?.Tag, String))
-        Dim effectivePath As String = effectiveTag
+        Dim effectivePath As String = If(pieTag, TryCast(node?.Tag, String))
         If String.IsNullOrEmpty(effectivePath) Then Return Nothing
         '---Strip the extension suffix from pie slice Tags ("...|ext:X" -> "...")---
         Dim pipeIdx As Integer = effectivePath.IndexOf("|ext:", StringComparison.OrdinalIgnoreCase)
@@ -294,8 +293,7 @@ Partial Public Class frmMain
             Return (ContextTargetType.Folder, pieChartTag)
         End If
         '---Tree node: strip the "[Files]" pseudo suffix---
-        Dim treeSnd As Node = atDirectory.SelectedNode
-        effectivePath = TryCast(treeSnd?.Tag, String)
+        effectivePath = TryCast(atDirectory.SelectedNode?.Tag, String)
         If effectivePath Is Nothing Then Return (ContextTargetType.None, Nothing)
         If effectivePath.EndsWith("[Files]", StringComparison.OrdinalIgnoreCase) Then
             Return (ContextTargetType.FilesNode, effectivePath.Substring(0, effectivePath.Length - 7))

@@ -162,32 +162,32 @@ Partial Public Class frmMain
         Dim hoverText = ContrastingTextColorAndLuminance(Color.FromArgb(255, hover.R, hover.G, hover.B), hoverLum)
 
         ' Default text
-        DirectCast(pt.SliceVisualStyles.Default.SliceInnerLabelStyle, Style.SliceLabelVisualStyle).TextColor = defaultText
-        DirectCast(pt.SliceVisualStyles.MouseOver.SliceInnerLabelStyle, Style.SliceLabelVisualStyle).TextColor = hoverText
+        pt.SliceVisualStyles.Default.SliceInnerLabelStyle.TextColor = defaultText
+        pt.SliceVisualStyles.MouseOver.SliceInnerLabelStyle.TextColor = hoverText
 
         ' Add a subtle background to inner labels when needed.
         Dim innerDefaultBg As Color = If(defaultLum > 0.45F, Color.FromArgb(110, 255, 255, 255), Color.FromArgb(110, 0, 0, 0))
         Dim innerHoverBg As Color = If(hoverLum > 0.45F, Color.FromArgb(110, 255, 255, 255), Color.FromArgb(110, 0, 0, 0))
 
-        DirectCast(pt.SliceVisualStyles.Default.SliceInnerLabelStyle, Style.SliceLabelVisualStyle).Background = New Style.Background(innerDefaultBg)
-        DirectCast(pt.SliceVisualStyles.MouseOver.SliceInnerLabelStyle, Style.SliceLabelVisualStyle).Background = New Style.Background(innerHoverBg)
+        pt.SliceVisualStyles.Default.SliceInnerLabelStyle.Background = New Style.Background(innerDefaultBg)
+        pt.SliceVisualStyles.MouseOver.SliceInnerLabelStyle.Background = New Style.Background(innerHoverBg)
 
         ' Always make outer label blend to background, with a very light background and thin border
         Dim outerTextColor As Color = SystemColors.ControlText
         Dim outerBg As Color = Color.FromArgb(252, 252, 252) ' very light gray background
         Dim outerBorderColor As Color = Color.FromArgb(180, 90, 90, 90) ' subtle gray border
 
-        Dim outerDefault As Style.SliceOuterLabelVisualStyle = DirectCast(pt.SliceVisualStyles.Default.SliceOuterLabelStyle, Style.SliceOuterLabelVisualStyle)
-        DirectCast(outerDefault, Style.SliceLabelVisualStyle).TextColor = outerTextColor
-        DirectCast(outerDefault, Style.SliceLabelVisualStyle).Background = New Style.Background(outerBg)
+        Dim outerDefault As Style.SliceOuterLabelVisualStyle = pt.SliceVisualStyles.Default.SliceOuterLabelStyle
+        outerDefault.TextColor = outerTextColor
+        outerDefault.Background = New Style.Background(outerBg)
         outerDefault.Border.LineWidth = 1
         outerDefault.Border.LinePattern = Style.LinePattern.Solid
         outerDefault.Border.LineColor = outerBorderColor
         outerDefault.Padding = New Style.Padding(2)
 
-        Dim outerHover As Style.SliceOuterLabelVisualStyle = DirectCast(pt.SliceVisualStyles.MouseOver.SliceOuterLabelStyle, Style.SliceOuterLabelVisualStyle)
-        DirectCast(outerHover, Style.SliceLabelVisualStyle).TextColor = outerTextColor
-        DirectCast(outerHover, Style.SliceLabelVisualStyle).Background = New Style.Background(outerBg)
+        Dim outerHover As Style.SliceOuterLabelVisualStyle = pt.SliceVisualStyles.MouseOver.SliceOuterLabelStyle
+        outerHover.TextColor = outerTextColor
+        outerHover.Background = New Style.Background(outerBg)
         outerHover.Border.LineWidth = 1
         outerHover.Border.LinePattern = Style.LinePattern.Solid
         outerHover.Border.LineColor = outerBorderColor
@@ -381,7 +381,7 @@ Partial Public Class frmMain
     Private Function ComputePieChartPoints(selectedNode As Node, selectedNodePath As String) As List(Of PieSeriesPoint)
         Dim newPoints As New List(Of PieSeriesPoint)
 
-        ' PART 1: Clean existing pieChartData first
+        ' Clean existing pieChartData first
         If selectedNode Is Nothing OrElse String.IsNullOrEmpty(selectedNodePath) Then
             Return newPoints
         End If
@@ -407,7 +407,7 @@ Partial Public Class frmMain
         End If
 
         ' Get all direct children 
-        ' PART 2: Identify direct children and add to the pieChartData
+        ' Identify direct children and add to the pieChartData
         Dim allDirectChildren = pieChartData.Where(Function(kvp) IsDirectChildOrFilesNode(kvp.Key, selectedNodePath)).ToList()
 
         ' If we have no direct children from pieChartData, try to populate from current file system
@@ -423,9 +423,8 @@ Partial Public Class frmMain
         End If
 
         '         lets sort by size
-        Dim _allDirectChildren = allDirectChildren
         ' Largest first, so the biggest slice gets palette colour 0.
-        Dim allDirectChildrenBySize = (From kvp In _allDirectChildren Order By kvp.Value Descending).ToList
+        Dim allDirectChildrenBySize = (From kvp In allDirectChildren Order By kvp.Value Descending).ToList
 
         ' Now scale
         Dim maxVal As Double = ComputePieChartYScale(allDirectChildrenBySize.Select(Function(kvp) kvp.Value))

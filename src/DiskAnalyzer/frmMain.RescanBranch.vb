@@ -130,9 +130,7 @@ Partial Public Class frmMain
                 ' child when one is still attached.
                 If nodeIsFilesSelection Then
                     Dim filesChildNode As Node = Nothing
-                    Dim enumerable = targetNode.Nodes.OfType(Of Node)()
-
-                    For Each n As Node In enumerable
+                    For Each n As Node In targetNode.Nodes.OfType(Of Node)()
                         If IsFilesNode(n) Then
                             filesChildNode = n
                             Exit For

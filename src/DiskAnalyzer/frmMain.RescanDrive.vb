@@ -31,8 +31,7 @@ Partial Public Class frmMain
         Dim driveInfo = New DriveInfo(drivePath)
 
         ' The scan checks the token as it reads, so a cancellation stops it part-way.
-        Dim volumeNodesTask = Task.Run(Function() VolumeFilesystemScanner.GetAllNodesOnVolume(driveInfo.RootDirectory.FullName, False, token), token)
-        Dim volumeNodes = Await volumeNodesTask
+        Dim volumeNodes = Await Task.Run(Function() VolumeFilesystemScanner.GetAllNodesOnVolume(driveInfo.RootDirectory.FullName, False, token), token)
 
 #Region "Loading Pic"
         Await UpdateLoadingMessage($"Indexing files and folders...")
@@ -50,9 +49,7 @@ Partial Public Class frmMain
 
         _scanRootTotalBytes = GetDriveTotalBytesSafe(driveInfo)
 
-        Dim treeFolderSizePair = Await Task.Run(Function() (ComputeAllFolderSizes(volumeNodes, driveInfo.Name), parentNode), token)
-        Dim allFolderSizes = treeFolderSizePair.Item1
-        Dim rootNode = treeFolderSizePair.Item2
+        Dim allFolderSizes = Await Task.Run(Function() ComputeAllFolderSizes(volumeNodes, driveInfo.Name), token)
 
         ' Ensure UI update is on the main thread
         Await InvokeOnUIAsync(Sub()
