@@ -206,9 +206,17 @@ Namespace DevComponents.AdvTree
             _items.RemoveAt(index)
         End Sub
 
-        ''' <summary>Clearing the tree's own nodes leaves it with no selection, as Mono's TreeView would not.</summary>
+        ''' <summary>
+        ''' Clearing the selected node, or a node above it, leaves the tree with no selection. Mono's
+        ''' TreeView would keep it or move it to a sibling.
+        ''' </summary>
         Public Sub Clear()
-            If _isTreeRoot Then _tree().SelectedNode = Nothing
+            Dim tree = _tree()
+            Dim selected = tree?.SelectedNode?.TreeNode
+            While selected IsNot Nothing AndAlso Not _items.Contains(selected)
+                selected = selected.Parent
+            End While
+            If selected IsNot Nothing Then tree.SelectedNode = Nothing
             _items.Clear()
         End Sub
 
